@@ -1326,6 +1326,7 @@ L0:
 		Fax = 16
 		Pdf = 32
 		Hidden = 64
+		PRINTER_ENUM_NAME = 128
 	End Enum
 	
 End Class
