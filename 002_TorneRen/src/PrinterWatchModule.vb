@@ -45,6 +45,7 @@ Module PrinterWatchModule
             End If
         End If
 
+        MainService._monitoredPrinters.Sort()
         'This first bit makes sure that printers are not being watched after they have been removed
         For iCounter = CType(MainService._printers.Count - 1, Integer) To 0 Step -1
             ' BinarySearch gives meaningful results only on a list sorted by the default comparer.
@@ -60,7 +61,7 @@ Module PrinterWatchModule
             If MainService._printers.BinarySearch(item) < 0 Then
                 ' The name is recorded before AddPrinter, so a printer that fails to add still
                 ' counts as watched and is not retried on later syncs.
-                MainService._printers.Add(item)
+                MainService._printers.Insert(Not MainService._printers.BinarySearch(item), item)
                 Try
                     PrinterWatchModule.pmcPQWatch.AddPrinter(CType(item, String).Trim)
                 Catch ex As System.ComponentModel.Win32Exception
