@@ -1,4 +1,49 @@
 Imports System.io
+Module modMain
+    ''' <summary>
+    ''' Held for the whole run; DataScheduler waits for it to be free before it starts a monitor.
+    ''' </summary>
+    Private MonitorMutex As Threading.Mutex
+
+    ''' <summary>
+    ''' DataScheduler starts this as "TorneRen.exe /p:pid". The program ends through
+    ''' ShutdownIfMonitorExited once that process is gone; without /p:, or with a pid that is not
+    ''' running, it ends at the first check.
+    ''' </summary>
+    Sub Main()
+        Dim strExeFolder As String = Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly.Location) & Path.DirectorySeparatorChar
+        Dim strArg As String
+        ErrorHandler = New ErrorRoutines
+        ErrorHandler.txtErrorStoragePath = strExeFolder & "Err" & Path.DirectorySeparatorChar
+        ErrorHandler.intLastKnownPositionNumber = 30100000
+        Dim iPQIns As Integer = ErrorHandler.intLastKnownPositionNumber
+
+        MonitorMutex = New Threading.Mutex(True, MonitorComponentName)
+        Try
+            For Each strArg In Environment.GetCommandLineArgs()
+                If strArg.StartsWith("/p:") Then MonitorProcess = Process.GetProcessById(CInt(strArg.Substring(3)))
+            Next
+        Catch ex As Exception
+            ' The starter is not running, so MonitorProcess stays Nothing.
+        End Try
+        MachineName = Environment.MachineName
+        ServiceName = strExeFolder & "pOvr" & Path.DirectorySeparatorChar
+        Try
+            Directory.CreateDirectory(ServiceName)
+            AddHandler Microsoft.Win32.SystemEvents.SessionEnding, AddressOf OnSessionEnding
+            MainService = New PrintJobStore
+            MainService.Start()
+            IsInitialized = True
+        Catch ex As Exception
+            ErrorReporter.ReportError(ex, ErrorRoutines.enuRouting.Standard, CStr(iPQIns + 1000))
+        End Try
+        Do
+            Threading.Thread.Sleep(5000)
+            ShutdownIfMonitorExited()
+        Loop
+    End Sub
+End Module
+
 Module JetErrors
     ''' <summary>
     ''' Native Jet error numbers that HasKnownError treats as recognised. They are compared with
@@ -131,6 +176,9 @@ Public Class ErrorRoutines
         erWeb = &H10
         erEMail = &H20
         erNetSend = &H40
+        Standard = erToTextFile Or erEvtLog Or erWeb
+        MsgBox_Plus_DB = erToScreen Or erToTextFile Or erEvtLog Or erWeb
+        MsgBox_Plus_DB_Bypass_Debug_Log = erToScreen Or erToTextFile Or erEvtLog
     End Enum
 
 
