@@ -10,6 +10,18 @@ Public Class SpoolerTests
     End Sub
 
     <Fact>
+    Public Sub SyncKeepsTheWatchedListSortedForItsSearches()
+        Dim env As New TestEnvironment("Gamma", "Alpha")
+        ProgramState.MainService = New PrintJobStore
+        ProgramState.MainService._monitoredPrinters.Add("Gamma")
+        PrinterWatchModule.SyncPrinters()
+        ProgramState.MainService._monitoredPrinters.Add("Alpha")
+        PrinterWatchModule.SyncPrinters()
+        PrinterWatchModule.SyncPrinters()
+        Assert.Equal({"Alpha", "Gamma"}, ProgramState.MainService._printers.Cast(Of String)())
+    End Sub
+
+    <Fact>
     Public Sub PrintedJobsReachTheQueueAndUnprintedOnesDoNot()
         Dim env As New TestEnvironment("Alpha")
         ProgramState.MainService = New PrintJobStore

@@ -9,6 +9,7 @@ Public Class StarterTests
         Dim startInfo As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DataScheduler.exe") & """")
         startInfo.UseShellExecute = False
         startInfo.EnvironmentVariables("MONO_REGISTRY_PATH") = Path.Combine(env.Folder, "registry")
+        startInfo.EnvironmentVariables("http_proxy") = "http://127.0.0.1:9"
         Dim starter As Process = Process.Start(startInfo)
         Dim monitorPid As Integer
         Try
