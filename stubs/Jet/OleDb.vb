@@ -188,12 +188,13 @@ Namespace Global.System.Data.OleDb
       End Sub
    End Class
 
+   ''' <summary>
+   ''' The name is not kept: parameters bind to "?" by position.
+   ''' </summary>
    Friend Class OleDbParameter
-      Public Property ParameterName As String
       Public Property Value As Object
 
       Public Sub New(ByVal name As String, ByVal value As Object)
-         ParameterName = name
          Me.Value = value
       End Sub
    End Class
