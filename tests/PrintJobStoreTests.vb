@@ -77,8 +77,9 @@ Public Class PrintJobStoreTests
 
     ''' <summary>
     ''' Without the DBPath setting the missing setting is reported and the spool's printers are
-    ''' watched anyway; jobs go to overflow files at Dispose, or once a batch of 50 waits; when the
-    ''' database can be reached again the reconnect poll brings the files' jobs into PrintJobs.
+    ''' watched anyway; jobs go to overflow files at Dispose, or once a batch of 50 waits, and stay
+    ''' queued while no file can be written; when the database can be reached again the reconnect
+    ''' poll brings the files' jobs into PrintJobs.
     ''' </summary>
     <Fact>
     Public Sub OfflineJobsGoToOverflowFilesAndReachTheDatabaseLater()
@@ -87,6 +88,10 @@ Public Class PrintJobStoreTests
         Assert.Contains("Registry missing DBPath setting", env.ErrorText)
         env.Print("Alpha", "Document=first.txt")
         TestEnvironment.WaitUntil(Function() ProgramState.MainService._jobQueue.Count = 1, 10)
+        Directory.Delete(env.Overflow)
+        ProgramState.MainService.ProcessOverflowQueue(True)
+        Assert.Equal(1, ProgramState.MainService._jobQueue.Count)
+        Directory.CreateDirectory(env.Overflow)
         ProgramState.MainService.Dispose(True)
         Assert.Single(Directory.GetFiles(env.Overflow, "Ovr-*.xml"))
 

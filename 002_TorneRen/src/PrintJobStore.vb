@@ -442,9 +442,9 @@ Partial Friend Class PrintJobStore
 	End Sub
 	
 	''' <summary>
-	''' Consumes the collection: takes up to iBatchSize jobs from the front, removing each one as it
-	''' is written. With fewer jobs the file holds fewer rows; an empty collection still writes a
-	''' file with no rows.
+	''' Consumes the collection: takes up to iBatchSize jobs from the front and removes them once the
+	''' file is written; when writing fails they stay. With fewer jobs the file holds fewer rows; an
+	''' empty collection still writes a file with no rows.
 	''' </summary>
 	Private Sub prCreateXMLOverflowFile(ByVal lOverflowColl As PrintJobCollection, ByVal iBatchSize As Integer)
 		Dim s1 As Integer
@@ -491,30 +491,35 @@ Partial Friend Class PrintJobStore
 			
 			'Add the data
 			For s1 = 1 To iBatchSize
-				If lOverflowColl.Count > 0 Then
+				If lOverflowColl.Count >= s1 Then
 					drowrow = dsData.Tables(strTableName1).NewRow()
 					dsData.Tables(strTableName1).Rows.Add(drowrow)
 					udtRows = drowrow
-					udtRows.Item("PrinterName") = lOverflowColl(0).PrinterName
-					udtRows.Item("Submitted") = lOverflowColl(0).Submitted
-					udtRows.Item("PaperSource") = lOverflowColl(0).PaperSource
-					udtRows.Item("PrinterResolutionY") = lOverflowColl(0).PrinterResolutionY
-					udtRows.Item("PrinterResolutionX") = lOverflowColl(0).PrinterResolutionX
-					udtRows.Item("PaperKind") = lOverflowColl(0).PaperKind
-					udtRows.Item("PagesPrinted") = lOverflowColl(0).PagesPrinted
-					udtRows.Item("MachineName") = lOverflowColl(0).MachineName
-					udtRows.Item("JobId") = lOverflowColl(0).JobId
-					udtRows.Item("Document") = lOverflowColl(0).Document
-					udtRows.Item("Color") = lOverflowColl(0).Color
-					udtRows.Item("UserName") = lOverflowColl(0).UserName
+					udtRows.Item("PrinterName") = lOverflowColl(s1 - 1).PrinterName
+					udtRows.Item("Submitted") = lOverflowColl(s1 - 1).Submitted
+					udtRows.Item("PaperSource") = lOverflowColl(s1 - 1).PaperSource
+					udtRows.Item("PrinterResolutionY") = lOverflowColl(s1 - 1).PrinterResolutionY
+					udtRows.Item("PrinterResolutionX") = lOverflowColl(s1 - 1).PrinterResolutionX
+					udtRows.Item("PaperKind") = lOverflowColl(s1 - 1).PaperKind
+					udtRows.Item("PagesPrinted") = lOverflowColl(s1 - 1).PagesPrinted
+					udtRows.Item("MachineName") = lOverflowColl(s1 - 1).MachineName
+					udtRows.Item("JobId") = lOverflowColl(s1 - 1).JobId
+					udtRows.Item("Document") = lOverflowColl(s1 - 1).Document
+					udtRows.Item("Color") = lOverflowColl(s1 - 1).Color
+					udtRows.Item("UserName") = lOverflowColl(s1 - 1).UserName
 					udtRows = Nothing
-					lOverflowColl.RemoveAt(0)
 				End If
 			Next s1
 			dtNow = DateTime.Now
 			' ServiceName is joined without a separator, so it must end with one. Names are unique
-			' only to 1/100 second, e.g. Ovr-031524-142530.07.xml.
-			dsData.WriteXml(ProgramState.ServiceName & "Ovr-" & dtNow.ToString("MMddyy-HHmmss.ff") & ".xml")
+			' only to 1/100 second, e.g. Ovr-031524-142530.07.xml; a name already taken is not
+			' overwritten, and its jobs stay for the next file.
+			Using fsOverflow As New FileStream(ProgramState.ServiceName & "Ovr-" & dtNow.ToString("MMddyy-HHmmss.ff") & ".xml", FileMode.CreateNew)
+				dsData.WriteXml(fsOverflow)
+			End Using
+			For s1 = 1 To dsData.Tables(strTableName1).Rows.Count
+				lOverflowColl.RemoveAt(0)
+			Next s1
 			
 		Catch e As Exception
 			ErrorReporter.ReportError(e, ErrorRoutines.enuRouting.MsgBox_Plus_DB, CStr(iStartPosition + 1000) & "-" & "Creating XML Overflow File")
