@@ -6,11 +6,7 @@ Public Class StarterTests
     <Fact>
     Public Sub DataSchedulerStartsTheMonitorWhichEndsWithIt()
         Dim env As New TestEnvironment
-        Dim startInfo As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DataScheduler.exe") & """")
-        startInfo.UseShellExecute = False
-        startInfo.EnvironmentVariables("MONO_REGISTRY_PATH") = Path.Combine(env.Folder, "registry")
-        startInfo.EnvironmentVariables("http_proxy") = "http://127.0.0.1:9"
-        Dim starter As Process = Process.Start(startInfo)
+        Dim starter As Process = StartStarter(env, AppDomain.CurrentDomain.BaseDirectory)
         Dim monitorPid As Integer
         Try
             TestEnvironment.WaitUntil(Function()
@@ -22,6 +18,32 @@ Public Class StarterTests
         End Try
         TestEnvironment.WaitUntil(Function() Not Directory.Exists("/proc/" & monitorPid), 30)
     End Sub
+
+    ''' <summary>
+    ''' Without TorneRen.exe beside it, DataScheduler reports the failed start in its monthly error
+    ''' file and ends. Its path is "Err\" joined to the working folder, a backslash being no
+    ''' separator here.
+    ''' </summary>
+    <Fact>
+    Public Sub DataSchedulerReportsAMonitorThatCannotStartInItsErrorFile()
+        Dim env As New TestEnvironment
+        Dim strApp As String = Path.Combine(env.Folder, "app")
+        Directory.CreateDirectory(strApp)
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DataScheduler.exe"), Path.Combine(strApp, "DataScheduler.exe"))
+        Assert.True(StartStarter(env, strApp).WaitForExit(30000))
+        Assert.Contains("LK=22203000", File.ReadAllText(Path.Combine(env.Folder, "Err\e-" & Today.ToString("MMM-yyyy") & ".txt")))
+    End Sub
+
+    ' Runs DataScheduler.exe from strFolder in the test's folder, with a registry of its own and web
+    ' error reports sent to a closed port on this machine.
+    Private Shared Function StartStarter(ByVal env As TestEnvironment, ByVal strFolder As String) As Process
+        Dim startInfo As New ProcessStartInfo("mono", """" & Path.Combine(strFolder, "DataScheduler.exe") & """")
+        startInfo.UseShellExecute = False
+        startInfo.WorkingDirectory = env.Folder
+        startInfo.EnvironmentVariables("MONO_REGISTRY_PATH") = Path.Combine(env.Folder, "registry")
+        startInfo.EnvironmentVariables("http_proxy") = "http://127.0.0.1:9"
+        Return Process.Start(startInfo)
+    End Function
 
     ' The process whose command line runs TorneRen.exe with /p:starterPid, or 0.
     Private Shared Function FindMonitor(ByVal starterPid As Integer) As Integer

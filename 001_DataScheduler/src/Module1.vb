@@ -8,7 +8,7 @@ Module Module1
         Dim oErrorHandler As New ErrorRoutines
         Try
             With oErrorHandler
-                .strFirstPartOfESPName = "e:"
+                .strFirstPartOfESPName = "e-"
                 .txtErrorStoragePath = CurrentDirectory & "Err\"
                 .booNeverShowToScreen = True
                 ' The LK numbers mark how far Main got and appear in every error report.
