@@ -8,7 +8,7 @@ Public Class ErrorRoutinesTests
     ''' <summary>
     ''' Both parts' handlers: routing zero reports nothing; each routed error is one text-file line
     ''' whose location is cut to 50 characters before the LK= marker; the event log takes five
-    ''' entries, the fifth error adding the notice, then none; at most four web reports go out.
+    ''' entries, then the sixth error with the notice, then none; at most three web reports go out.
     ''' </summary>
     <Theory>
     <InlineData(GetType(DataScheduler.ErrorRoutines))>
@@ -39,7 +39,7 @@ Public Class ErrorRoutinesTests
             Assert.Equal(6, entries.Length)
             Assert.Contains("will not be reporting further errors", File.ReadAllText(entries(5)))
             Assert.DoesNotContain("will not be reporting further errors", File.ReadAllText(entries(4)))
-            Assert.Equal(4, ProxyRequests)
+            Assert.Equal(3, ProxyRequests)
         Finally
             listener.Stop()
             WebRequest.DefaultWebProxy = New WebProxy("127.0.0.1", 9)

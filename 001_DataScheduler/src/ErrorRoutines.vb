@@ -86,9 +86,9 @@ Public Class ErrorRoutines
                     Dim ErrorEvent As New System.Diagnostics.EventLog
                     Try
                         ' Counts writes per instance and is never reset here. With a limit of 5,
-                        ' errors one to five are logged, and the fifth also adds the suppression
-                        ' notice because the counter then equals the limit. After that the counter
-                        ' is 6 and nothing more is written.
+                        ' errors one to five are logged, and the sixth is logged with the
+                        ' suppression notice. After that the counter is 6 and nothing more is
+                        ' written.
                         If intLogErrors < MaxLogErrorsBeforeReset Then
                             intLogErrors += 1
                             If Not System.Diagnostics.EventLog.SourceExists("PT5 Service") Then
@@ -96,8 +96,7 @@ Public Class ErrorRoutines
                             End If
                             ErrorEvent.Source = "PT5 Service"
                             System.Diagnostics.EventLog.WriteEntry("PT5 Service", strMessage, EventLogEntryType.Error)
-                        End If
-                        If intLogErrors = MaxLogErrorsBeforeReset Then
+                        ElseIf intLogErrors = MaxLogErrorsBeforeReset Then
                             intLogErrors += 1
                             If Not System.Diagnostics.EventLog.SourceExists("PT5 Service") Then
                                 System.Diagnostics.EventLog.CreateEventSource("PT5 Service", "Application")
@@ -113,14 +112,14 @@ Public Class ErrorRoutines
                     End Try
                 End If
                 If (RoutingIns And enuRouting.erWeb) <> 0 Then
-                    ' The counter is checked before it is incremented, so at most four web reports
-                    ' are sent per instance.
-                    If intWebErrors <= 3 Then
+                    ' The counter is checked before it is incremented, so at most three web
+                    ' reports are sent per instance.
+                    If intWebErrors < MaxWebErrorsBeforeReset Then
                         intWebErrors += 1
                         Dim ErrorReqObj As System.Net.WebRequest
                         Dim ErrorResponse As System.Net.WebResponse
                         Try
-                            ErrorReqObj = System.Net.WebRequest.Create("http://www.errors.example/cgi-bin/pt5error.cgi?" & strLoc & ":err-" & lngErrNumber & ":ver:" & strAppVersion & "-" & strErrorDesc)
+                            ErrorReqObj = System.Net.WebRequest.Create("http://www.errors.example/cgi-bin/pt5error.cgi?" & strLoc & ":err-" & lngErrNumber & ":ver:" & strAppVersion & "-" & Uri.EscapeDataString(strErrorDesc))
                             ' The timeout is 50 seconds, during which GetResponse blocks the
                             ' caller.
                             ErrorReqObj.Timeout() = 50000

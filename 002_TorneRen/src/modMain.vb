@@ -232,9 +232,9 @@ Public Class ErrorRoutines
             End If
 
             Dim strErrorNum As String = "BaseE:" & lngBaseError
-            ' Only positive OLE and DLL numbers are written here, so zero and negative values
-            ' leave no OleE or DllE field.
-            If lngOleError > 0 Then strErrorNum &= " OleE:" & lngOleError
+            ' Nonzero OLE numbers (Jet's native codes are negative) and positive DLL numbers are
+            ' written here; other values leave no OleE or DllE field.
+            If lngOleError <> 0 Then strErrorNum &= " OleE:" & lngOleError
             If lngDllError > 0 Then strErrorNum &= " DllE:" & lngDllError
             swFileStream.WriteLine(Now & "  - " & strErrorNum & _
                                 "  Description: " & strDescription & _
@@ -327,8 +327,7 @@ Public Class ErrorRoutines
                             objEvtLog.Source = "PT5 Service"
                             EventLog.WriteEntry("PT5 Service", strTotalError, _
                                         EventLogEntryType.Error)
-                        End If
-                        If _eventLogCount = MAX_NUMBER_OF_EVENTLOG_ERRORS Then
+                        ElseIf _eventLogCount = MAX_NUMBER_OF_EVENTLOG_ERRORS Then
                             _eventLogCount += 1
                             If EventLog.SourceExists("PT5 Service") = False Then _
                                     EventLog.CreateEventSource("PT5 Service", "Application")
@@ -354,14 +353,14 @@ Public Class ErrorRoutines
                 End If
 
                 If RoutingIns And enuRouting.erWeb Then
-                    ' The check uses <= before the increment, so up to four requests go out
-                    ' (counts 0, 1, 2, 3). A failed request still uses up its slot.
-                    If _webReportCount <= MAX_NUMBER_OF_WEB_ERRORS Then
+                    ' The check comes before the increment, so up to three requests go out
+                    ' (counts 0, 1, 2). A failed request still uses up its slot.
+                    If _webReportCount < MAX_NUMBER_OF_WEB_ERRORS Then
                         _webReportCount += 1
                         Try
                             Dim wrRequest As Net.WebRequest = Net.WebRequest.Create("http://www.errorreports.example/cgi-bin/pt5error.cgi?" & _
                                         strLocation & ":" & strErrorNum & ":ver:" & txtVer & "-" & _
-                                        strAdditionalInfo.TrimEnd() & "-" & strDescription)
+                                        Uri.EscapeDataString(strAdditionalInfo.TrimEnd() & "-" & strDescription))
                             ' The timeout is 50000 ms, so this call can block the caller for up to
                             ' 50 seconds. The response body is ignored and closed at once.
                             wrRequest.Timeout = 50000
