@@ -43,12 +43,12 @@ Friend Class SwitchLoader
             objCmd.Parameters.Clear()
             objCmd.CommandText = "Select * from BPPA"
             objReader = objCmd.ExecuteReader
+            While objReader.Read()
+               ' A duplicate trimmed name makes Add throw, which ends the load with the rows read so
+               ' far.
+               SwitchTable.Add(objReader.GetString(0).Trim, objReader.GetInt32(1))
+            End While
          End If
-         While objReader.Read()
-            ' A duplicate trimmed name makes Add throw, which ends the load with the rows read so
-            ' far.
-            SwitchTable.Add(objReader.GetString(0).Trim, objReader.GetInt32(1))
-         End While
       Catch exError As Exception
          ReportError(exError, ErrorRoutines.enuRouting.Standard, CStr(intPosition + 2000))
       Finally
