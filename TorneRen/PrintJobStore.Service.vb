@@ -88,7 +88,7 @@ Partial Friend Class PrintJobStore
 		ConnectDatabases()
 		If _plogOnline AndAlso IsMaintenanceDay() Then
 			CloseDatabases()
-			CompactDB(ProgramState.ExecutablePath, 1)
+			CompactDB(ProgramState.PlogDatabasePath, 1)
 			ConnectDatabases()
 		End If
 		LoadMonitoredPrinters()

@@ -87,14 +87,13 @@ Partial Friend Class PrintJobStore
 				If strDBPath <> "" Then
 					If Directory.Exists(strDBPath) Then
 						' DBPath is joined without a separator, so the registry value must end
-						' with one. Here ExecutablePath holds the plog.mdb path and ServerName the
-						' stat.mdb path.
-						ProgramState.ExecutablePath = strDBPath & "plog.mdb"
-						ProgramState.ServerName = strDBPath & "stat.mdb"
-						If File.Exists(ProgramState.ExecutablePath) And File.Exists(ProgramState.ServerName) Then
+						' with one.
+						ProgramState.PlogDatabasePath = strDBPath & "plog.mdb"
+						ProgramState.StatDatabasePath = strDBPath & "stat.mdb"
+						If File.Exists(ProgramState.PlogDatabasePath) And File.Exists(ProgramState.StatDatabasePath) Then
 							_dbPathsFound = True
 						Else
-							Throw New PTRegistrySettingsMissingException(ProgramState.ExecutablePath & " and/or " & ProgramState.ServerName & " were not found in the registered Database Folder:" & strDBPath & cPollNote)
+							Throw New PTRegistrySettingsMissingException(ProgramState.PlogDatabasePath & " and/or " & ProgramState.StatDatabasePath & " were not found in the registered Database Folder:" & strDBPath & cPollNote)
 						End If
 					Else
 						Throw New PTRegistrySettingsMissingException("DBPath setting in Registry is not a valid path." & cPollNote)
@@ -127,7 +126,7 @@ Partial Friend Class PrintJobStore
 			Loop
 			
 			'Main DB
-			strPlogCon = strPlogCon & "Data Source=" & ProgramState.ExecutablePath
+			strPlogCon = strPlogCon & "Data Source=" & ProgramState.PlogDatabasePath
 			' The connection string of an open OleDbConnection cannot be changed, so it is closed
 			' first.
 			If _plogConnection.State <> ConnectionState.Closed Then
@@ -169,7 +168,7 @@ Partial Friend Class PrintJobStore
 			End Try
 			
 			'Service controller DB
-			strStatCon = strStatCon & "Data Source=" & ProgramState.ServerName
+			strStatCon = strStatCon & "Data Source=" & ProgramState.StatDatabasePath
 			If _statConnection.State <> ConnectionState.Closed Then
 				If Not _statConnection Is Nothing Then _statConnection.Close()
 			End If
@@ -401,8 +400,7 @@ Partial Friend Class PrintJobStore
 	End Sub
 	
 	''' <summary>
-	''' Replays every overflow XML file in the folder held by ProgramState.ServiceName, then clears
-	''' _overflowPending.
+	''' Replays every overflow XML file in ProgramState.OverflowFolder, then clears _overflowPending.
 	''' </summary>
 	Private Sub prReCheckFolder()
 		Dim iFiles As Integer
@@ -415,7 +413,7 @@ Partial Friend Class PrintJobStore
 		Dim aFiles() As String
 		
 		Try
-			aFiles = Directory.GetFileSystemEntries(ProgramState.ServiceName, cOVR)
+			aFiles = Directory.GetFileSystemEntries(ProgramState.OverflowFolder, cOVR)
 			If aFiles.GetUpperBound(0) >= 0 Then
 				For iFiles = 0 To aFiles.GetUpperBound(0)
 					prProcessOverflowXML(aFiles(iFiles))
@@ -511,10 +509,10 @@ Partial Friend Class PrintJobStore
 				End If
 			Next s1
 			dtNow = DateTime.Now
-			' ServiceName is joined without a separator, so it must end with one. Names are unique
+			' OverflowFolder is joined without a separator, so it must end with one. Names are unique
 			' only to 1/100 second, e.g. Ovr-031524-142530.07.xml; a name already taken is not
 			' overwritten, and its jobs stay for the next file.
-			Using fsOverflow As New FileStream(ProgramState.ServiceName & "Ovr-" & dtNow.ToString("MMddyy-HHmmss.ff") & ".xml", FileMode.CreateNew)
+			Using fsOverflow As New FileStream(ProgramState.OverflowFolder & "Ovr-" & dtNow.ToString("MMddyy-HHmmss.ff") & ".xml", FileMode.CreateNew)
 				dsData.WriteXml(fsOverflow)
 			End Using
 			For s1 = 1 To dsData.Tables(strTableName1).Rows.Count

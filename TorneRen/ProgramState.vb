@@ -3,8 +3,8 @@ Module ProgramState
 #Region " Declarations "
 #Region " Public Module Variable Declarations "
     Public MainService As PrintJobStore
-    Friend ExecutablePath As String
-    Friend ServerName As String
+    Friend PlogDatabasePath As String
+    Friend StatDatabasePath As String
     Friend SystemDate As DateTime
     ''' <summary>
     ''' The text and integer forms of each year bound must be kept equal.
@@ -18,7 +18,7 @@ Module ProgramState
     Friend MonitorProcess As Process
     Friend Platform As PlatformInfo
     Public MachineName As String
-    Public ServiceName As String
+    Public OverflowFolder As String
     Public ErrorHandler As ErrorRoutines
     Friend IsInitialized As Boolean
 

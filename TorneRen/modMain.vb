@@ -27,9 +27,9 @@ Module modMain
             ' The starter is not running, so MonitorProcess stays Nothing.
         End Try
         MachineName = Environment.MachineName
-        ServiceName = strExeFolder & "pOvr" & Path.DirectorySeparatorChar
+        OverflowFolder = strExeFolder & "pOvr" & Path.DirectorySeparatorChar
         Try
-            Directory.CreateDirectory(ServiceName)
+            Directory.CreateDirectory(OverflowFolder)
             AddHandler Microsoft.Win32.SystemEvents.SessionEnding, AddressOf OnSessionEnding
             MainService = New PrintJobStore
             MainService.Start()

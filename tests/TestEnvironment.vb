@@ -28,7 +28,7 @@ Friend Class TestEnvironment
         Environment.SetEnvironmentVariable("PRINTER_SPOOL", Spool)
         ProgramState.ErrorHandler = New ErrorRoutines With {.txtErrorStoragePath = Path.Combine(Folder, "Err") & "/"}
         ProgramState.MachineName = Environment.MachineName
-        ProgramState.ServiceName = Overflow
+        ProgramState.OverflowFolder = Overflow
         Microsoft.Win32.Registry.LocalMachine.CreateSubKey(SettingsKey).DeleteValue("DBPath", False)
     End Sub
 
