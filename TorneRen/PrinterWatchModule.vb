@@ -33,7 +33,7 @@ Module PrinterWatchModule
 
     Friend Sub SyncPrinters()
         ErrorHandler.intLastKnownPositionNumber = 10200000
-        Dim iPQIns As Integer = ErrorHandler.intLastKnownPositionNumber
+        Dim intPosition As Integer = ErrorHandler.intLastKnownPositionNumber
         Dim iCounter As Integer
 
         If MainService._licenseKey IsNot Nothing Then
@@ -71,10 +71,10 @@ Module PrinterWatchModule
                         Case 1801
 
                         Case 5
-                            ErrorReporter.ReportError(ex, ErrorRoutines.enuRouting.erToTextFile Or ErrorRoutines.enuRouting.erEvtLog, CType(iPQIns + 1000, String) & ": The Print Tracker Service does not have the appropriate permissions for this printer-" & CType(item, String).Trim)
+                            ErrorReporter.ReportError(ex, ErrorRoutines.enuRouting.erToTextFile Or ErrorRoutines.enuRouting.erEvtLog, CType(intPosition + 1000, String) & ": The Print Tracker Service does not have the appropriate permissions for this printer-" & CType(item, String).Trim)
 
                         Case Else
-                            ErrorReporter.ReportError(ex, ErrorRoutines.enuRouting.erToTextFile Or ErrorRoutines.enuRouting.erEvtLog Or ErrorRoutines.enuRouting.erWeb, CType(iPQIns + 1000, String))
+                            ErrorReporter.ReportError(ex, ErrorRoutines.enuRouting.erToTextFile Or ErrorRoutines.enuRouting.erEvtLog Or ErrorRoutines.enuRouting.erWeb, CType(intPosition + 1000, String))
                     End Select
                 End Try
 

@@ -5,10 +5,10 @@ Module ShutdownModule
     ''' caller. Each step has its own Try so that a failure in the first does not skip disposing the
     ''' monitor.
     ''' </summary>
-    Friend Sub ShutdownApp(ByVal sender As Boolean _
+    Friend Sub ShutdownApp(ByVal bEndProcess As Boolean _
                                                 )
         ErrorHandler.intLastKnownPositionNumber = 20100000
-        Dim iPQIns As Integer = ErrorHandler.intLastKnownPositionNumber
+        Dim intPosition As Integer = ErrorHandler.intLastKnownPositionNumber
 
         Try
             MainService.Dispose(True)
@@ -21,7 +21,7 @@ Module ShutdownModule
 
         End Try
 
-        If sender = True Then
+        If bEndProcess = True Then
             End
         End If
     End Sub
@@ -29,7 +29,7 @@ Module ShutdownModule
     'this is for events like the computer shutting down
     Friend Sub OnSessionEnding(ByVal sender As Object, ByVal e As Microsoft.Win32.SessionEndingEventArgs)
         ErrorHandler.intLastKnownPositionNumber = 20200000
-        Dim iPQIns As Integer = ErrorHandler.intLastKnownPositionNumber
+        Dim intPosition As Integer = ErrorHandler.intLastKnownPositionNumber
         ' Only a system shutdown is handled here, and a logoff is ignored. End in Finally
         ' terminates the process whether or not cleanup succeeded.
         If e.Reason = Microsoft.Win32.SessionEndReasons.SystemShutdown Then
@@ -48,7 +48,7 @@ Module ShutdownModule
 
     Friend Sub ShutdownIfMonitorExited()
         ErrorHandler.intLastKnownPositionNumber = 20300000
-        Dim iPQIns As Integer = ErrorHandler.intLastKnownPositionNumber
+        Dim intPosition As Integer = ErrorHandler.intLastKnownPositionNumber
 
         'THIS WILL MARK THE SERVICE IN THE DATABASE AS SHUTDOWN **IF THE PROCESS IS GONE!**
         Dim booProcessIsGone As Boolean = False

@@ -16,7 +16,7 @@ Module modMain
         ErrorHandler = New ErrorRoutines
         ErrorHandler.txtErrorStoragePath = strExeFolder & "Err" & Path.DirectorySeparatorChar
         ErrorHandler.intLastKnownPositionNumber = 30100000
-        Dim iPQIns As Integer = ErrorHandler.intLastKnownPositionNumber
+        Dim intPosition As Integer = ErrorHandler.intLastKnownPositionNumber
 
         MonitorMutex = New Threading.Mutex(True, MonitorComponentName)
         Try
@@ -35,7 +35,7 @@ Module modMain
             MainService.Start()
             IsInitialized = True
         Catch ex As Exception
-            ErrorReporter.ReportError(ex, ErrorRoutines.enuRouting.Standard, CStr(iPQIns + 1000))
+            ErrorReporter.ReportError(ex, ErrorRoutines.enuRouting.Standard, CStr(intPosition + 1000))
         End Try
         Do
             Threading.Thread.Sleep(5000)
