@@ -991,10 +991,10 @@ L0:
 								Catch exAlter As OleDb.OleDbException
 									' Native error -68551703 is ignored without a report.
 									If Not JetErrors.HasNativeError(exAlter.Errors, -68551703) Then
-										ErrorReporter.ReportError(exAlter, ErrorRoutines.enuRouting.MsgBox_Plus_DB_Bypass_Debug_Log, CStr(CStr(iStartPosition + 1000) & "-Print Tracker attempted to modify the column size for " & aCols(iFoundCol, 0) & " in the [" & strTbl & "] table, but was unable to."))
+										ErrorReporter.ReportError(exAlter, ErrorRoutines.enuRouting.MsgBox_Plus_DB_Bypass_Debug_Log, CStr(iStartPosition + 1000) & "-Print Tracker attempted to modify the column size for " & aCols(iFoundCol, 0) & " in the [" & strTbl & "] table, but was unable to.")
 									End If
 								Catch exAlter2 As Exception
-									ErrorReporter.ReportError(exAlter2, ErrorRoutines.enuRouting.MsgBox_Plus_DB_Bypass_Debug_Log, CStr(CStr(iStartPosition + 2000) & "-Print Tracker attempted to modify the column size for " & aCols(iFoundCol, 0) & " in the [" & strTbl & "] table, but was unable to."))
+									ErrorReporter.ReportError(exAlter2, ErrorRoutines.enuRouting.MsgBox_Plus_DB_Bypass_Debug_Log, CStr(iStartPosition + 2000) & "-Print Tracker attempted to modify the column size for " & aCols(iFoundCol, 0) & " in the [" & strTbl & "] table, but was unable to.")
 								End Try
 							End If
 						End If

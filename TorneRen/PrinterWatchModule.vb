@@ -47,7 +47,7 @@ Module PrinterWatchModule
 
         MainService._monitoredPrinters.Sort()
         'This first bit makes sure that printers are not being watched after they have been removed
-        For iCounter = CType(MainService._printers.Count - 1, Integer) To 0 Step -1
+        For iCounter = MainService._printers.Count - 1 To 0 Step -1
             ' BinarySearch gives meaningful results only on a list sorted by the default comparer.
             If MainService._monitoredPrinters.BinarySearch(MainService._printers.Item(iCounter)) < 0 Then
                 PrinterWatchModule.pmcPQWatch.RemovePrinter(CType(MainService._printers.Item(iCounter), String).Trim)

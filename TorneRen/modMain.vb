@@ -264,7 +264,7 @@ Public Class ErrorRoutines
 
             ' This is an exact type test, so subclasses of OleDbException do not match. Only the
             ' first error's native code is taken.
-            If CType(ExPassed, Object).GetType Is GetType(OleDb.OleDbException) Then
+            If ExPassed.GetType Is GetType(OleDb.OleDbException) Then
                 lngOleError = CType(ExPassed, OleDb.OleDbException).Errors(0).NativeError
             End If
             Dim lngDllError As Long = ErrPassed.LastDllError
@@ -295,7 +295,7 @@ Public Class ErrorRoutines
 
             ' A routing value of zero skips every channel, leaving only the report text built
             ' above.
-            If CType(RoutingIns, Integer) > 0 Then
+            If RoutingIns > 0 Then
 
                 If RoutingIns And enuRouting.erToTextFile Then
                     Try
