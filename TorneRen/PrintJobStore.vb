@@ -211,7 +211,7 @@ Partial Friend Class PrintJobStore
 		Try
 			' Worked example: with _fastRetryFactor 5 and IntervalMs 2000, the message reads 5
 			' times, once every 10 seconds.
-			If _connectAttempts = 26 And (Not _statOnline Or Not _plogOnline) Then
+			If _connectAttempts = _retryLimit And (Not _statOnline Or Not _plogOnline) Then
 				Throw New DBFileNotFoundException("Print Tracker has attempted to restart the database " & CStr(_connectAttempts \ _fastRetryFactor) & " times.  Once every " & CStr(_pollState.IntervalMs / 1000 * _fastRetryFactor) & " seconds and will soon begin only attempting to reconnect every " & CStr(_pollState.IntervalMs / 1000 * _slowRetryFactor) & " seconds.  Print Tracker will still be collecting print jobs in memory and finally XML files, but will not be placing them into the database until a connection is re-established.")
 			End If
 		Catch exdb As DBFileNotFoundException
