@@ -240,7 +240,7 @@ Partial Friend Class PrintJobStore
 		' already holds one could not be told apart from an encoded name.
 		Dim noNoChars() As Char = {"æ"c, "º"c, "`"c, "ª"c, "Æ"c, "¬"c, Chr(1), Chr(2), Chr(3), Chr(4), Chr(5), Chr(6), Chr(7), Chr(8), Chr(9), Chr(10), Chr(11), Chr(12), Chr(13), Chr(14), Chr(15), Chr(16), Chr(17), Chr(18), Chr(19), Chr(20), Chr(21), Chr(22), Chr(23), Chr(24), Chr(25), Chr(26), Chr(27), Chr(28), Chr(29), Chr(30), Chr(31)}
 		Dim bConnectionTrouble As Boolean
-		Dim comConAlepha As New OleDb.OleDbCommand
+		Dim comMonitored As New OleDb.OleDbCommand
 		Dim comCount As New OleDb.OleDbCommand
 		Dim drCon As OleDb.OleDbDataReader
 		Dim iOrdPrinterName As Integer
@@ -252,7 +252,7 @@ Partial Friend Class PrintJobStore
 		
 		Try
 			_monitoredPrinters.Clear()
-			comConAlepha.Connection = _plogConnection
+			comMonitored.Connection = _plogConnection
 			
 			If Not _dbPathsFound Or Not _plogOnline Then
 				bConnectionTrouble = True
@@ -266,7 +266,7 @@ Partial Friend Class PrintJobStore
 				If (_plogConnection.State <> ConnectionState.Closed) And (_plogConnection.State <> ConnectionState.Broken) Then
 					
 					'Take the printers in the table list if that table has those fields
-					comConAlepha.CommandText = "Select distinct PrinterName from PrintCost where Monitored=True"
+					comMonitored.CommandText = "Select distinct PrinterName from PrintCost where Monitored=True"
 					
 					' Waits at most about 2 seconds (20 × 100 ms) for a running command.
 					iwait = 0
@@ -276,7 +276,7 @@ Partial Friend Class PrintJobStore
 						If iwait > 20 Then Exit While
 					End While
 					Try
-						drCon = comConAlepha.ExecuteReader(CommandBehavior.SingleResult)
+						drCon = comMonitored.ExecuteReader(CommandBehavior.SingleResult)
 					Catch exa As OleDb.OleDbException
 						' -2147217865 is the OLE DB "table not found" result; the table is rebuilt
 						' and filled from installed printers.
@@ -289,7 +289,7 @@ Partial Friend Class PrintJobStore
 								'Since dr is closed and the contents of a datareader are unavailable once its closed
 								'we re-populate it before continuing.
 								Try
-									drCon = comConAlepha.ExecuteReader()
+									drCon = comMonitored.ExecuteReader()
 								Catch exRead As Exception
 								End Try
 							Else
@@ -308,8 +308,8 @@ Partial Friend Class PrintJobStore
 					' trouble.
 					If Not drCon Is Nothing Then
 						If Not drCon Is Nothing Then drCon.Close()
-						comConAlepha.CommandText = "Select distinct PrinterName from PrintCost where Monitored=True"
-						drCon = comConAlepha.ExecuteReader()
+						comMonitored.CommandText = "Select distinct PrinterName from PrintCost where Monitored=True"
+						drCon = comMonitored.ExecuteReader()
 						
 						If drCon.HasRows Then
 							
@@ -369,7 +369,7 @@ Partial Friend Class PrintJobStore
 				' times 3.
 				If _licenseKey.Length >= 30 Then _keyCheck1 = CStr(Val(CDbl(Mid(_licenseKey, 6, 5)) * 3))
 			End If
-			comConAlepha.Dispose()
+			comMonitored.Dispose()
 			comCount.Dispose()
 		End Try
 		
@@ -613,7 +613,7 @@ L0:
 		Dim dr As OleDb.OleDbDataReader
 		Dim com As New OleDb.OleDbCommand
 		Dim icn As New OleDb.OleDbConnection
-		Dim listPrinre As New ArrayList
+		Dim listInstalled As New ArrayList
 		Dim listPrintCost As New ArrayList
 		ProgramState.ErrorHandler.intLastKnownPositionNumber = 42400000
 		
@@ -628,7 +628,7 @@ L0:
 			
 			com.CommandText = "Select distinct PrinterName from PrintCost"
 			dr = com.ExecuteReader()
-			GetInstalledPrinters(listPrinre)
+			GetInstalledPrinters(listInstalled)
 			While dr.Read()
 				If dr.GetValue(0).GetType Is GetType(System.String) Then
 					listPrintCost.Add(dr.GetString(0).Trim())
@@ -640,7 +640,7 @@ L0:
 			If Not dr Is Nothing Then dr.Close()
 			
 			'2) Add every installed printer that PrintCost doesn't know yet.
-			For Each M As Object In listPrinre
+			For Each M As Object In listInstalled
 				If listPrintCost.BinarySearch(M) < 0 Then
 					' New printers start monitored; -9 is the "Any" value seeded into the lookup
 					' tables by EnsureSchema.
@@ -944,7 +944,7 @@ L0:
 	''' </summary>
 	Private Sub prDBCheckTable(ByVal strCon As String, ByVal strTbl As String, ByVal aCols As System.Array, ByVal bCreateIfMissing As Boolean, ByVal bCreateIndexes As Boolean, Optional ByVal aIdx As System.Array = Nothing, Optional ByRef bCreated As Boolean = False)
 		'Added checking for new column formatting regardless of table existence
-		Dim cline As OleDb.OleDbDataReader
+		Dim drCheck As OleDb.OleDbDataReader
 		Dim aCSQ() As String
 		Dim aCN() As String
 		Dim olecon As New OleDb.OleDbConnection
@@ -967,9 +967,9 @@ L0:
 			comCheck.Connection = olecon
 			Try
 				comCheck.CommandText = "Select * from [" & strTbl & "]"
-				cline = comCheck.ExecuteReader(CommandBehavior.SingleResult)
-				dSchema = cline.GetSchemaTable
-				If Not cline Is Nothing Then cline.Close()
+				drCheck = comCheck.ExecuteReader(CommandBehavior.SingleResult)
+				dSchema = drCheck.GetSchemaTable
+				If Not drCheck Is Nothing Then drCheck.Close()
 				
 				ReDim aCSQ(dSchema.Rows.Count - 1)
 				For iCnt = 0 To dSchema.Rows.Count - 1
@@ -1048,8 +1048,8 @@ L0:
 			Catch excpt As Exception
 				ErrorReporter.ReportError(excpt, ErrorRoutines.enuRouting.MsgBox_Plus_DB, CStr(iStartPosition + 6000) & "-" & "Checking Table:" & strTbl)
 			Finally
-				If Not cline Is Nothing Then
-					cline.Close()
+				If Not drCheck Is Nothing Then
+					drCheck.Close()
 				End If
 			End Try
 			
