@@ -445,7 +445,7 @@ Partial Friend Class PrintJobStore
 	''' empty collection still writes a file with no rows.
 	''' </summary>
 	Private Sub prCreateXMLOverflowFile(ByVal lOverflowColl As PrintJobCollection, ByVal iBatchSize As Integer)
-		Dim s1 As Integer
+		Dim iRow As Integer
 		Dim dtNow As DateTime
 		'This Sub is passed the overflow collection and the batch size to place in each
 		'separate XML overflow file
@@ -456,15 +456,12 @@ Partial Friend Class PrintJobStore
 		Dim iStartPosition As Integer
 		iStartPosition = ProgramState.ErrorHandler.intLastKnownPositionNumber
 		
-		Dim strTableName1 As String
 		Dim aCols(,) As String
 		Dim dclCPrintFields As DataColumn
 		Dim icnt As Integer
-		Dim drowrow As DataRow
-		Dim udtRows As DataRow
+		Dim drRow As DataRow
 		
 		Try
-			strTableName1 = tblData.TableName
 			dsData.Tables.Add(tblData)
 			'Set up the columns
 			ReDim aCols(11, 1)
@@ -484,30 +481,28 @@ Partial Friend Class PrintJobStore
 			For icnt = 0 To aCols.GetUpperBound(0)
 				dclCPrintFields = New DataColumn(aCols(icnt, 0))
 				dclCPrintFields.DataType = System.Type.GetType(aCols(icnt, 1))
-				dsData.Tables(strTableName1).Columns.Add(dclCPrintFields)
+				tblData.Columns.Add(dclCPrintFields)
 			Next icnt
 			
 			'Add the data
-			For s1 = 1 To iBatchSize
-				If lOverflowColl.Count >= s1 Then
-					drowrow = dsData.Tables(strTableName1).NewRow()
-					dsData.Tables(strTableName1).Rows.Add(drowrow)
-					udtRows = drowrow
-					udtRows.Item("PrinterName") = lOverflowColl(s1 - 1).PrinterName
-					udtRows.Item("Submitted") = lOverflowColl(s1 - 1).Submitted
-					udtRows.Item("PaperSource") = lOverflowColl(s1 - 1).PaperSource
-					udtRows.Item("PrinterResolutionY") = lOverflowColl(s1 - 1).PrinterResolutionY
-					udtRows.Item("PrinterResolutionX") = lOverflowColl(s1 - 1).PrinterResolutionX
-					udtRows.Item("PaperKind") = lOverflowColl(s1 - 1).PaperKind
-					udtRows.Item("PagesPrinted") = lOverflowColl(s1 - 1).PagesPrinted
-					udtRows.Item("MachineName") = lOverflowColl(s1 - 1).MachineName
-					udtRows.Item("JobId") = lOverflowColl(s1 - 1).JobId
-					udtRows.Item("Document") = lOverflowColl(s1 - 1).Document
-					udtRows.Item("Color") = lOverflowColl(s1 - 1).Color
-					udtRows.Item("UserName") = lOverflowColl(s1 - 1).UserName
-					udtRows = Nothing
+			For iRow = 1 To iBatchSize
+				If lOverflowColl.Count >= iRow Then
+					drRow = tblData.NewRow()
+					tblData.Rows.Add(drRow)
+					drRow.Item("PrinterName") = lOverflowColl(iRow - 1).PrinterName
+					drRow.Item("Submitted") = lOverflowColl(iRow - 1).Submitted
+					drRow.Item("PaperSource") = lOverflowColl(iRow - 1).PaperSource
+					drRow.Item("PrinterResolutionY") = lOverflowColl(iRow - 1).PrinterResolutionY
+					drRow.Item("PrinterResolutionX") = lOverflowColl(iRow - 1).PrinterResolutionX
+					drRow.Item("PaperKind") = lOverflowColl(iRow - 1).PaperKind
+					drRow.Item("PagesPrinted") = lOverflowColl(iRow - 1).PagesPrinted
+					drRow.Item("MachineName") = lOverflowColl(iRow - 1).MachineName
+					drRow.Item("JobId") = lOverflowColl(iRow - 1).JobId
+					drRow.Item("Document") = lOverflowColl(iRow - 1).Document
+					drRow.Item("Color") = lOverflowColl(iRow - 1).Color
+					drRow.Item("UserName") = lOverflowColl(iRow - 1).UserName
 				End If
-			Next s1
+			Next iRow
 			dtNow = DateTime.Now
 			' OverflowFolder is joined without a separator, so it must end with one. Names are unique
 			' only to 1/100 second, e.g. Ovr-031524-142530.07.xml; a name already taken is not
@@ -515,9 +510,9 @@ Partial Friend Class PrintJobStore
 			Using fsOverflow As New FileStream(ProgramState.OverflowFolder & "Ovr-" & dtNow.ToString("MMddyy-HHmmss.ff") & ".xml", FileMode.CreateNew)
 				dsData.WriteXml(fsOverflow)
 			End Using
-			For s1 = 1 To dsData.Tables(strTableName1).Rows.Count
+			For iRow = 1 To tblData.Rows.Count
 				lOverflowColl.RemoveAt(0)
-			Next s1
+			Next iRow
 			
 		Catch e As Exception
 			ErrorReporter.ReportError(e, ErrorRoutines.enuRouting.MsgBox_Plus_DB, CStr(iStartPosition + 1000) & "-" & "Creating XML Overflow File")
