@@ -207,7 +207,7 @@ Public Class ErrorRoutines
     ''' four-digit year, ".txt". Every exception is swallowed so that logging never throws into the
     ''' caller.
     ''' </summary>
-    Private Sub FileSystemErrorRIns(ByVal lngBaseError As Long, _
+    Private Sub ToTXTErrorHandler(ByVal lngBaseError As Long, _
                                      ByVal lngOleError As Long, _
                                      ByVal lngDllError As Long, _
                                      ByVal strDescription As String, _
@@ -299,7 +299,7 @@ Public Class ErrorRoutines
 
                 If RoutingIns And enuRouting.erToTextFile Then
                     Try
-                        FileSystemErrorRIns(lngBaseError, lngOleError, lngDllError, strDescription, strLocation, strAdditionalInfo)
+                        ToTXTErrorHandler(lngBaseError, lngOleError, lngDllError, strDescription, strLocation, strAdditionalInfo)
                     Catch ex As Exception
 
                     End Try
